@@ -308,11 +308,11 @@ Public Module ScriptManager
                         'END CASO BYCOLUMN-----------------------------------------------
 
 
-                    Case "BTPAGE"
+                    Case "BYPAGE"
 
-                        'CASO BTPAGE	
+                        'CASO BYPAGE	
                         'Catene VB------------------Catene IT------------------
-                        'Lns(0) Name comando			'BTPAGE
+                        'Lns(0) Name comando			'BYPAGE
                         'Lns(1) Tipo Entità			    '"ANAGRAFICA"	 
                         'Lns(2) Tipo Entità			    '"DATA"
                         ' Ecc........
@@ -346,6 +346,7 @@ Public Module ScriptManager
                         'SHOW	CumVal	Heading	"CUMULATED VALUES" DEC 0										  'Cumulated Value	        0
                         'SHOW	80-95 Heading	"80-95 RANKING" DEC 0										  '80-95 Ranking 	        0
 
+                        SPC = False
                         Lns = ln.Split(Chr(34))
                         Lns2 = ArrayClean(Lns)
 
@@ -668,22 +669,22 @@ VisualText:
 
             ' CounterOfRefer counts the entities found; a fourth one ends the loop.
             Dim CounterOfRefer As Short = 0
-            For Pi = 1 To UBound(ReferAB)
+            For Pi = 0 To UBound(ReferAB)
 
                 If Not Entity.ContainsKey(ReferAB(Pi).ToUpper) Then Continue For
 
-                Dim ReferElement As String = ParseDelimiters(ReferAB(Pi + 1), ":", "{", "}")
+                Dim ReferElement As String = ParseDelimiters(":", ReferAB(Pi + 1), "{", "}")
 
                 Select Case CounterOfRefer
                     Case 0
                         Blk.ReferA = DD.GetEntity(Entity(ReferAB(Pi).ToUpper))
-                        Blk.ReferAIdx = Val(ReferElement)
+                        Blk.ReferElemAIdx = Val(ReferElement)
                     Case 1
                         Blk.ReferB = DD.GetEntity(Entity(ReferAB(Pi).ToUpper))
-                        Blk.ReferBIdx = Val(ReferElement)
+                        Blk.ReferElemBIdx = Val(ReferElement)
                     Case 2
-                        Blk.ReferB = DD.GetEntity(Entity(ReferAB(Pi).ToUpper))
-                        Blk.ReferBIdx = Val(ReferElement)
+                        Blk.ReferC = DD.GetEntity(Entity(ReferAB(Pi).ToUpper))
+                        Blk.ReferElemCIdx = Val(ReferElement)
                     Case Else
                         Exit For
                 End Select
@@ -700,9 +701,10 @@ VisualText:
             '(1 in meno rispetto numero pipe) 
             tbby = ArrayClean(tbby)
 
-            For Pi = 1 To UBound(tbby)
+            For Pi = 0 To UBound(tbby)
                 If Entity.ContainsKey(tbby(Pi).ToUpper) Then
                     Blk.TotalByIdxs.Add(Entity(tbby(Pi).ToUpper))
+                    Blk.TotalBy.Add(DD.GetEntity(Entity(tbby(Pi).ToUpper)))
                 End If
             Next
         End If
@@ -973,7 +975,7 @@ VisualText:
         If String.IsNullOrEmpty(CoreLay.Title) Then
             TxRow = "Table"
         Else
-            TxRow = "Table" + ap2 + CoreLay.Title + ap2
+            TxRow = "Table " + ap2 + CoreLay.Title + ap2
         End If
         TxRow += " ShowHeaders ShowHorizontalGrid ShowVerticalGrid Indent 10"
         OutputScript.Add(TxRow)

@@ -21,7 +21,7 @@ Public Class SpreadTests
         Assert.Equal("01:30:00", Sheet.GetText(3, 3))
         Assert.Equal(CellHorizontalAlignment.Center, Sheet.Cells(3, 3).HorizontalAlignment)
         Assert.Equal(Sheet.Columns(1).Width, Sheet.Columns(2).Width)
-        Assert.True(Sheet.Columns(1).Width > Sheet.Columns(3).Width)
+        Assert.Equal(Sheet.Columns(1).GetPreferredWidth + 15, Sheet.Columns(2).Width)
     End Sub
 
     Private Function Written(ByVal OutputType As FPSpreadParams.OutputTypeEnum, ByVal Extension As String) As String

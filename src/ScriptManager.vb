@@ -576,10 +576,11 @@ VisualText:
         If InStr(Cmd, " DEC ") > 0 Then Blk.DecDigits = ParseValue(" dec ", Row)
 
         'VBEB da PARSING ROW
-        If (InStr(Cmd, " RED ") > 0 And InStr(Cmd, " GREEN ") > 0) Then
-            ' Both RED and GREEN must be present; BLOCKS then refines the alert type.
+        If (InStr(Cmd + " ", " RED ") > 0 And InStr(Cmd + " ", " GREEN ") > 0) Then
+            ' Both RED and GREEN must be present; BLOCKS then refines the alert type. Each may
+            ' also end the line, as GetScript writes them.
             Blk.AlertType = AlertTypeEnum.PositiveNegative
-            If InStr(Cmd, " BLOCKS ") > 0 Then Blk.AlertType = AlertTypeEnum.PositiveNegativeByBlocks
+            If InStr(Cmd + " ", " BLOCKS ") > 0 Then Blk.AlertType = AlertTypeEnum.PositiveNegativeByBlocks
         End If
 
         'VBEB da PARSING ROW
@@ -595,9 +596,8 @@ VisualText:
             DirectCast(Blk, AlgorithmBlock).TotalMode = TotalModeEnum.Recalc
         End If
 
-        ' NOTOTAL also casts to InfocubeBlock, so it is only valid on cube lines. RECALC above is
-        ' applied only to algorithm blocks.
-        If (InStr(Cmd, "NOTOTAL") > 0) Then DirectCast(Blk, InfocubeBlock).TotalMode = TotalModeEnum.NoTotals
+        ' NOTOTAL applies to every kind of block. RECALC above is applied only to algorithm blocks.
+        If (InStr(Cmd, "NOTOTAL") > 0) Then Blk.TotalMode = TotalModeEnum.NoTotals
         If (InStr(Cmd, "NOROWTOTALS") > 0) Then Blk.RowTotal = False
         If (InStr(Cmd, "SHOWZEROS") > 0) Then Blk.HideZeros = False
         If (InStr(Cmd, "HIDDENBLOCK") > 0) Then Blk.Hidden = True
@@ -902,10 +902,10 @@ VisualText:
         Dim OutputScript As List(Of String)
         Dim tmpstr As String
 
-        Dim CubeDic As New Dictionary(Of String, Cube)
+        Dim CubeDic As New Dictionary(Of String, Cube)(StringComparer.OrdinalIgnoreCase)
         'Cube Name, Cube Object
         Dim EntityDic As Dictionary(Of Integer, String)
-        'Entity Idx, Entity Description
+        'Entity Idx, Entity Extended Code
         Dim FCount As Integer
         Dim OrderedBlocks As SortedList(Of Integer, Block)
 
@@ -915,7 +915,7 @@ VisualText:
 
         EntityDic = New Dictionary(Of Integer, String)
         For Each AEntity As Entity In DD.Entities.Values
-            EntityDic.Add(AEntity.Idx, AEntity.Description)
+            EntityDic.Add(AEntity.Idx, AEntity.Extended)
         Next
 
         FCount = CoreLay.Blocks.Count
@@ -1016,6 +1016,7 @@ VisualText:
             For Each AXEntity In CoreLay.ByColIdx
                 TxRow += " " + ap2 + EntityDic(AXEntity) + ap2
             Next
+            If Not CoreLay.ColShowAll Then TxRow += " HideEmptyColumns"
             OutputScript.Add(TxRow)
         End If
 
@@ -1030,8 +1031,8 @@ VisualText:
                 Dim DataB As InfocubeBlock
                 DataB = DirectCast(OrderedBlocks(Pi), InfocubeBlock)
                 ' The block stores the cube name, but the script needs the extended code. It is
-                ' looked up through CubeDic, which is keyed by the cube name with case-sensitive
-                ' matching.
+                ' looked up through CubeDic, which is keyed by the cube name ignoring case, since
+                ' GetCoreLayout stores it upper-cased.
                 TxRow += " " + ap2 + CubeDic(DataB.CubeName).Extended + ap2
 
                 HereText = String.Empty
@@ -1134,6 +1135,7 @@ VisualText:
             End If
 
             If OrderedBlocks(Pi).AlertType <> AlertTypeEnum.None Then
+                TxRow += " Red Green"
                 Select Case OrderedBlocks(Pi).AlertType
                     Case 5, 2, 3, 6, 4
                         TxRow += " blocks"
@@ -1170,16 +1172,16 @@ VisualText:
             End If
 
             If OrderedBlocks(Pi).RuleIdx > 0 Then
-                TxRow += " " + ap2 + "Rule " + DD.RulesList(OrderedBlocks(Pi).RuleIdx).ToString + ap2 + sep
+                TxRow += " Rule " + ap2 + DD.RulesList(OrderedBlocks(Pi).RuleIdx).ToString + ap2 + sep
             End If
 
-            ' Each Refer entry is written as "Description":code, with the code quoted for cached
+            ' Each Refer entry is written as "Extended":code, with the code quoted for cached
             ' entities when IsMyComputer is False and as {idx} otherwise.
             If OrderedBlocks(Pi).ReferAIsSet Or OrderedBlocks(Pi).ReferBIsSet Or OrderedBlocks(Pi).ReferCIsSet Then
                 TxRow += " ReferTo["
 
                 If OrderedBlocks(Pi).ReferAIsSet Then
-                    TxRow += ap2 + OrderedBlocks(Pi).ReferA.Description + ap2 + ":"
+                    TxRow += ap2 + OrderedBlocks(Pi).ReferA.Extended + ap2 + ":"
                     If Not IsMyComputer And OrderedBlocks(Pi).ReferA.Caching Then
                         Dim SearchElements As New List(Of Integer)
                         SearchElements.Add(OrderedBlocks(Pi).ReferElemAIdx)
@@ -1192,7 +1194,7 @@ VisualText:
                 End If
 
                 If OrderedBlocks(Pi).ReferBIsSet Then
-                    TxRow += ap2 + OrderedBlocks(Pi).ReferB.Description + ap2 + ":"
+                    TxRow += ap2 + OrderedBlocks(Pi).ReferB.Extended + ap2 + ":"
                     If Not IsMyComputer And OrderedBlocks(Pi).ReferB.Caching Then
                         Dim SearchElements As New List(Of Integer)
                         SearchElements.Add(OrderedBlocks(Pi).ReferElemBIdx)
@@ -1205,7 +1207,7 @@ VisualText:
                 End If
 
                 If OrderedBlocks(Pi).ReferCIsSet Then
-                    TxRow += ap2 + OrderedBlocks(Pi).ReferC.Description + ap2 + ":"
+                    TxRow += ap2 + OrderedBlocks(Pi).ReferC.Extended + ap2 + ":"
                     If Not IsMyComputer And OrderedBlocks(Pi).ReferC.Caching Then
                         Dim SearchElements As New List(Of Integer)
                         SearchElements.Add(OrderedBlocks(Pi).ReferElemCIdx)
@@ -1223,13 +1225,13 @@ VisualText:
             If OrderedBlocks(Pi).TotalBy.Count > 0 Then
                 TxRow += " TotalBy["
                 For Each AEntity In OrderedBlocks(Pi).TotalBy
-                    TxRow += ap2 + AEntity.Description + ap2 + " "
+                    TxRow += ap2 + AEntity.Extended + ap2 + " "
                 Next
                 TxRow = RTrim(TxRow) + "]"
             End If
 
             If OrderedBlocks(Pi).DetailByIdx > 0 Then
-                TxRow += " DetailBy[" + ap2 + OrderedBlocks(Pi).DetailBy.Description + ap2 + "];"
+                TxRow += " DetailBy[" + ap2 + OrderedBlocks(Pi).DetailBy.Extended + ap2 + "];"
             End If
 
             ' When any filter is enabled, every Show line gets a Filter(...) clause. Only the
@@ -1448,7 +1450,7 @@ VisualText:
         Dim Pi As Integer
         Dim PIout As Integer
 
-        Dim Spw As New FarPoint.Win.Spread.FpSpread
+        Dim Spw As FarPoint.Win.Spread.FpSpread
         Spw = New FarPoint.Win.Spread.FpSpread
         Dim sheet1 As New FarPoint.Win.Spread.SheetView
         Spw.Sheets.Add(sheet1)
@@ -1663,14 +1665,14 @@ VisualText:
     ''' </summary>
     Public Function PrintFile(ByVal CoreLay As CoreLayout, ByVal LayResponse As LayoutResponse, ByVal FPSparams As FPSpreadParams) As Boolean
         Try
-            Dim Spw As FarPoint.Win.Spread.FpSpread
-            Spw = CoreLayoutToSpread(CoreLay, LayResponse, FPSparams)
-            Select Case FPSparams.OutputType
-                Case FPSpreadParams.OutputTypeEnum.AsPDF : Return SpreadToPDFfile(Spw, FPSparams.FileName)
-                Case FPSpreadParams.OutputTypeEnum.AsHTML : Return SpreadToHTMLfile(Spw, FPSparams.FileName)
-                Case FPSpreadParams.OutputTypeEnum.AsXLS : Return SpreadToXLSfile(Spw, FPSparams.FileName)
-                Case FPSpreadParams.OutputTypeEnum.AsXML : Return SpreadToXMLfile(Spw, FPSparams.FileName)
-            End Select
+            Using Spw As FarPoint.Win.Spread.FpSpread = CoreLayoutToSpread(CoreLay, LayResponse, FPSparams)
+                Select Case FPSparams.OutputType
+                    Case FPSpreadParams.OutputTypeEnum.AsPDF : Return SpreadToPDFfile(Spw, FPSparams.FileName)
+                    Case FPSpreadParams.OutputTypeEnum.AsHTML : Return SpreadToHTMLfile(Spw, FPSparams.FileName)
+                    Case FPSpreadParams.OutputTypeEnum.AsXLS : Return SpreadToXLSfile(Spw, FPSparams.FileName)
+                    Case FPSpreadParams.OutputTypeEnum.AsXML : Return SpreadToXMLfile(Spw, FPSparams.FileName)
+                End Select
+            End Using
 
         Catch ex As Exception
             Return False
@@ -1679,14 +1681,14 @@ VisualText:
     End Function
 
     Public Function ExportWeb(ByVal CoreLay As CoreLayout, ByVal LayResponse As LayoutResponse, ByVal FPSparams As FPSpreadParams) As System.IO.MemoryStream
-        Dim Spw As FarPoint.Win.Spread.FpSpread
-        Spw = CoreLayoutToSpread(CoreLay, LayResponse, FPSparams)
-        Dim ms As New System.IO.MemoryStream
-        ' The stream is left positioned at its end, so readers must seek to 0 first. Unlike
-        ' PrintFile, exceptions here propagate to the caller.
-        Spw.SaveExcel(ms, CType(4096, FarPoint.Excel.ExcelSaveFlags))
-        Application.DoEvents()
-        Return ms
+        Using Spw As FarPoint.Win.Spread.FpSpread = CoreLayoutToSpread(CoreLay, LayResponse, FPSparams)
+            Dim ms As New System.IO.MemoryStream
+            ' The stream is left positioned at its end, so readers must seek to 0 first. Unlike
+            ' PrintFile, exceptions here propagate to the caller.
+            Spw.SaveExcel(ms, CType(4096, FarPoint.Excel.ExcelSaveFlags))
+            Application.DoEvents()
+            Return ms
+        End Using
     End Function
 #End Region
 

@@ -1,5 +1,5 @@
 Public Class LayoutScriptTests
-    Private Const MainScript As String = "Database ""SALESDB""|Table ""Sales by customer""|ByRow ""Customer"" NoTotals|ByColumn ""Month""|" &
+    Private Const MainScript As String = "Database ""SALESDB""|Table ""Sales by customer""|ByRow ""Customer"" NoTotals|ByColumn ""Month"" NoTotals|" &
         "Show ""Sales"" DivideBy 1000; dec 2; Heading ""Net Sales""; Sort KeepTop 10; Filter(>10;<50)|Show ""Customer"" DisplayCode|" &
         "Show ""a+b""|Show ""Vertical %""|End Table|Show ""Product"""
 
@@ -40,7 +40,7 @@ Public Class LayoutScriptTests
         Dim Lay = GetCoreLayout(DD, Script)
 
         Assert.Contains("Table ""Sales by customer""", Script)
-        Assert.Contains(vbTab & "Show ""Sales"" DivideBy 1000; Heading ""Net Sales""; dec 2; Sort KeepTop 10; Filter(>10;<50)" & vbCrLf, Script)
+        Assert.Contains(vbTab & "Show ""Sales"" DivideBy 1000; Heading ""Net Sales""; dec 2; NoTotals; Sort KeepTop 10; Filter(>10;<50)" & vbCrLf, Script)
         Assert.Equal("Sales by customer", Lay.Title)
         Assert.Equal(4, Lay.Blocks.Count)
         Assert.Equal(Script, GetScript(Db, DD, Lay, Nothing))
@@ -60,7 +60,7 @@ Public Class LayoutScriptTests
 
     <Fact>
     Public Sub GetScript_RoundTripKeepsTitleByPageReferToAndFormulasAfterARanking()
-        Dim Lay = Parse("Database ""SALESDB""", "Table ""Margins""", "Show ""Vertical %""", "Show ""a+b"" ReferTo[""Month"":{2}]", "Show ""c*2"" TotalBy[""Product""]", "End Table")
+        Dim Lay = Parse("Database ""SALESDB""", "Table ""Margins""", "Show ""Vertical %""", "Show ""a+b"" ReferTo[""Month"":{2}]", "Show ""c*2"" TotalBy[""Product""] Rule ""gross margin""", "End Table")
         Dim Filters As New ClientFilters
         Filters.Pages.Add(Db, New List(Of UserSelection) From {New UserSelection With {.EntityIdx = 3}})
 
@@ -74,6 +74,7 @@ Public Class LayoutScriptTests
         Assert.Equal("a+b", Assert.IsType(Of AlgorithmBlock)(Back.GetBlockByPos(1)).Algorithm)
         Assert.Equal(2, Back.GetBlockByPos(1).ReferElemAIdx)
         Assert.Equal("c*2", Assert.IsType(Of AlgorithmBlock)(Back.GetBlockByPos(2)).Algorithm)
+        Assert.Equal(1, Back.GetBlockByPos(2).RuleIdx)
         Assert.Equal(Script, GetScript(Db, DD, Back, Filters))
     End Sub
 

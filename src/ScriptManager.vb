@@ -51,10 +51,10 @@ Public Module ScriptManager
         ' Pipes are treated as line breaks, so a whole script can be passed on one line separated
         ' by |.
         If InStr(Line, "|") > 0 Then Line = Replace(Line, "|", vbCrLf)
-        ' URLencode replaces every case-insensitive occurrence, so "End Select" becomes the single
-        ' word END_SELECT that the loop below compares against. Text inside quoted names is
-        ' rewritten too.
-        Line = URLencode(Line, "END SELECT", "END_SELECT")
+        ' ReplaceIgnoringCase replaces every case-insensitive occurrence, so "End Select" becomes
+        ' the single word END_SELECT that the loop below compares against. Text inside quoted
+        ' names is rewritten too.
+        Line = ReplaceIgnoringCase(Line, "END SELECT", "END_SELECT")
         ' The trailing CRLF makes sure the split loop picks up the last line, since it only emits
         ' text that precedes a CRLF.
         If Right$(Line, Len(vbCrLf)) <> vbCrLf Then Line += vbCrLf
@@ -149,8 +149,8 @@ Public Module ScriptManager
         If InStr(Line, "|") > 0 Then Line = Replace(Line, "|", vbCrLf)
         ' Both end markers are joined with an underscore so that the first-word test below sees
         ' each as one command.
-        Line = URLencode(Line, "END TABLE", "END_TABLE")
-        Line = URLencode(Line, "END SELECT", "END_SELECT")
+        Line = ReplaceIgnoringCase(Line, "END TABLE", "END_TABLE")
+        Line = ReplaceIgnoringCase(Line, "END SELECT", "END_SELECT")
         If Right$(Line, Len(vbCrLf)) <> vbCrLf Then Line += vbCrLf
 
         'Creiamo il Dic Entity con Key = Extended Code e Data = Idx 
@@ -171,7 +171,7 @@ Public Module ScriptManager
         Dim IsInSelect As Boolean
         Dim OpenSingleCumul As Boolean
         Dim OpenComulX As Boolean
-        Dim CubeName As String
+        Dim FirstWord As String
         Dim BlockPos As Short
         Dim HereString As String
 
@@ -198,14 +198,14 @@ Public Module ScriptManager
                 BlockPos = MyLay.Blocks.Count
                 'FirstWord determina Tipo di Comando
                 If InStr(ln, " ") = 0 Then
-                    CubeName = Trim(ln.ToUpper)
+                    FirstWord = Trim(ln.ToUpper)
                 Else
                     ' The command is the first space-delimited word, upper-cased. A line whose
                     ' first word is not listed below is ignored.
-                    CubeName = Trim(Microsoft.VisualBasic.Left(ln, InStr(ln, " ") - 1)).ToUpper
+                    FirstWord = Trim(Microsoft.VisualBasic.Left(ln, InStr(ln, " ") - 1)).ToUpper
                 End If
 
-                Select Case CubeName
+                Select Case FirstWord
                     ' The database name is Lns(1), the first quoted text. A DATABASE line with no
                     ' quoted name raises IndexOutOfRangeException, unlike TABLE, which falls back
                     ' to an empty title.
@@ -476,22 +476,22 @@ VisualText:
                         ' a block; unresolved names leave the layout unchanged.
                         If BlockPos <> MyLay.Blocks.Count Then
 
-                            Dim AlgoBlock As Block
-                            AlgoBlock = MyLay.GetBlockByPos(MyLay.Blocks.Count - 1)
+                            Dim AddedBlock As Block
+                            AddedBlock = MyLay.GetBlockByPos(MyLay.Blocks.Count - 1)
 
                             ' Defaults are set before GetCoreLayoutBlock so that options such as
                             ' DivideBy and NoRowTotals can override them.
-                            AlgoBlock.DatabaseName = MyLay.DatabaseName
-                            AlgoBlock.Factor = 1
-                            AlgoBlock.RowTotal = True
-                            GetCoreLayoutBlock(DD, MyLay, AlgoBlock, ln, Lns, Lns2, EntityDic)
+                            AddedBlock.DatabaseName = MyLay.DatabaseName
+                            AddedBlock.Factor = 1
+                            AddedBlock.RowTotal = True
+                            GetCoreLayoutBlock(DD, MyLay, AddedBlock, ln, Lns, Lns2, EntityDic)
 
-                            If OpenSingleCumul Then AlgoBlock.RowTotal = False
+                            If OpenSingleCumul Then AddedBlock.RowTotal = False
                             ' These overrides run after the line's own options, so a BYCOLUMN
                             ' NoTotals wins over a per-block Recalc. Algorithm blocks get Recalc
                             ' and every other block gets NoTotals.
                             If OpenComulX Then
-                                If TypeOf AlgoBlock Is AlgorithmBlock Then AlgoBlock.TotalMode = TotalModeEnum.Recalc Else AlgoBlock.TotalMode = TotalModeEnum.NoTotals
+                                If TypeOf AddedBlock Is AlgorithmBlock Then AddedBlock.TotalMode = TotalModeEnum.Recalc Else AddedBlock.TotalMode = TotalModeEnum.NoTotals
                             End If
 
                             BlockPos = MyLay.Blocks.Count
@@ -525,7 +525,7 @@ VisualText:
     ''' case-insensitive substring search over the whole line, quoted names and headings included. A
     ''' heading containing " Sort", for instance, also makes this the sort block.
     ''' </summary>
-    Private Function GetCoreLayoutBlock(ByVal DD As DataDictionary, ByRef Lay As CoreLayout, ByRef Blk As Block, ByVal Row As String, ByVal RowItems() As String, ByVal RowItemsU() As String, ByVal Entity As Dictionary(Of String, Integer))
+    Private Function GetCoreLayoutBlock(ByVal DD As DataDictionary, ByRef Lay As CoreLayout, ByRef Blk As Block, ByVal Row As String, ByVal RowItems() As String, ByVal RowItemsU() As String, ByVal EntityDic As Dictionary(Of String, Integer))
         Dim Pi As Integer
         Dim Pk As Integer
         Dim Cmd As String = Row.ToUpper
@@ -671,19 +671,19 @@ VisualText:
             Dim CounterOfRefer As Short = 0
             For Pi = 0 To UBound(ReferAB)
 
-                If Not Entity.ContainsKey(ReferAB(Pi).ToUpper) Then Continue For
+                If Not EntityDic.ContainsKey(ReferAB(Pi).ToUpper) Then Continue For
 
                 Dim ReferElement As String = ParseDelimiters(":", ReferAB(Pi + 1), "{", "}")
 
                 Select Case CounterOfRefer
                     Case 0
-                        Blk.ReferA = DD.GetEntity(Entity(ReferAB(Pi).ToUpper))
+                        Blk.ReferA = DD.GetEntity(EntityDic(ReferAB(Pi).ToUpper))
                         Blk.ReferElemAIdx = Val(ReferElement)
                     Case 1
-                        Blk.ReferB = DD.GetEntity(Entity(ReferAB(Pi).ToUpper))
+                        Blk.ReferB = DD.GetEntity(EntityDic(ReferAB(Pi).ToUpper))
                         Blk.ReferElemBIdx = Val(ReferElement)
                     Case 2
-                        Blk.ReferC = DD.GetEntity(Entity(ReferAB(Pi).ToUpper))
+                        Blk.ReferC = DD.GetEntity(EntityDic(ReferAB(Pi).ToUpper))
                         Blk.ReferElemCIdx = Val(ReferElement)
                     Case Else
                         Exit For
@@ -696,15 +696,15 @@ VisualText:
         If InStr(Cmd, " TOTALBY") > 0 Then
             Dim options As String = ParseDelimiters(" TOTALBY", Cmd, "[", "]")
             'Entité 1 riconosciuta da VALORI che sono dentro Options
-            Dim tbby As String() = options.Split(Chr(34))
+            Dim TotalByItems As String() = options.Split(Chr(34))
             'Pulisce casella ultime e rimane con lo stesso numero di catene
             '(1 in meno rispetto numero pipe) 
-            tbby = ArrayClean(tbby)
+            TotalByItems = ArrayClean(TotalByItems)
 
-            For Pi = 0 To UBound(tbby)
-                If Entity.ContainsKey(tbby(Pi).ToUpper) Then
-                    Blk.TotalByIdxs.Add(Entity(tbby(Pi).ToUpper))
-                    Blk.TotalBy.Add(DD.GetEntity(Entity(tbby(Pi).ToUpper)))
+            For Pi = 0 To UBound(TotalByItems)
+                If EntityDic.ContainsKey(TotalByItems(Pi).ToUpper) Then
+                    Blk.TotalByIdxs.Add(EntityDic(TotalByItems(Pi).ToUpper))
+                    Blk.TotalBy.Add(DD.GetEntity(EntityDic(TotalByItems(Pi).ToUpper)))
                 End If
             Next
         End If
@@ -716,10 +716,10 @@ VisualText:
 
             ' ParseDelimiters strips the quotes for DETAILBY, so 'DetailBy["Customer"]' yields
             ' CUSTOMER. It must equal an extended code, or DetailBy is left unset.
-            If Entity.ContainsKey(options) Then
+            If EntityDic.ContainsKey(options) Then
                 ' DETAILCC 
-                Blk.DetailBy = DD.GetEntity(Entity(options))
-                Blk.DetailByIdx = Entity(options)
+                Blk.DetailBy = DD.GetEntity(EntityDic(options))
+                Blk.DetailByIdx = EntityDic(options)
             End If
 
         End If
@@ -1306,31 +1306,31 @@ VisualText:
     End Function
 
     ''' <summary>
-    ''' Replaces every case-insensitive occurrence of wAnte in wURL with wPost; an empty wAnte
-    ''' returns wURL unchanged. Example: "x End Select y" with "END SELECT" and "END_SELECT" gives
+    ''' Replaces every case-insensitive occurrence of wAnte in wText with wPost; an empty wAnte
+    ''' returns wText unchanged. Example: "x End Select y" with "END SELECT" and "END_SELECT" gives
     ''' "x END_SELECT y".
     ''' </summary>
-    Private Function URLencode(ByVal wURL As String, ByVal wAnte As String, ByRef wPost As String) As String
+    Private Function ReplaceIgnoringCase(ByVal wText As String, ByVal wAnte As String, ByRef wPost As String) As String
         Dim AnteLn As Short = Len(wAnte)
         Dim W_Cursor As Integer
         Dim W_Buffer As String
-        Dim W_URL_Work As String
+        Dim W_Text_Work As String
 
         wAnte = LCase$(wAnte)
 
-        If AnteLn = 0 Then URLencode = wURL : Exit Function
+        If AnteLn = 0 Then ReplaceIgnoringCase = wText : Exit Function
 
         W_Buffer = String.Empty
-        W_Cursor = InStr(LCase$(wURL), wAnte)
+        W_Cursor = InStr(LCase$(wText), wAnte)
 
         While W_Cursor > 0
-            W_URL_Work = Microsoft.VisualBasic.Left$(wURL, W_Cursor - 1)
-            wURL = Mid$(wURL, W_Cursor + AnteLn)
-            W_Buffer += W_URL_Work + wPost
-            W_Cursor = InStr(LCase$(wURL), wAnte)
+            W_Text_Work = Microsoft.VisualBasic.Left$(wText, W_Cursor - 1)
+            wText = Mid$(wText, W_Cursor + AnteLn)
+            W_Buffer += W_Text_Work + wPost
+            W_Cursor = InStr(LCase$(wText), wAnte)
         End While
 
-        W_Buffer += wURL
+        W_Buffer += wText
 
         Return W_Buffer
     End Function
@@ -1496,14 +1496,14 @@ VisualText:
                                 Case AlertTypeEnum.PositiveNegative
                             End Select
 
-                            Dim Dpi As New NumberCellType
+                            Dim NumberCell As New NumberCellType
 
-                            Dpi.DecimalPlaces = Blk.DecDigits
-                            Dpi.MaximumValue = 99999999999999.0
-                            Dpi.MinimumValue = -99999999999999.0
+                            NumberCell.DecimalPlaces = Blk.DecDigits
+                            NumberCell.MaximumValue = 99999999999999.0
+                            NumberCell.MinimumValue = -99999999999999.0
 
                             'Skip riga Group
-                            .Cells(Pi - 1, PIout - 1).CellType = Dpi
+                            .Cells(Pi - 1, PIout - 1).CellType = NumberCell
                             'per numeri
                             .SetText(Pi - 1, PIout - 1, LayResponse.Values(Pi, PIout))
 
@@ -1570,9 +1570,9 @@ VisualText:
 
                         'PIout DIVERSO DA 1 QUINDI DOPO LA PRIMA COLONNA
                         'ED SE QUA PI E' DIVERSO DA 1 ( APPLICATA A TUTTE LE ALTRE RIGHE )
-                        Dim TextPi = New TextCellType
-                        TextPi.Multiline = True
-                        .Cells(Pi - 1, PIout - 1).CellType = TextPi
+                        Dim TextCell = New TextCellType
+                        TextCell.Multiline = True
+                        .Cells(Pi - 1, PIout - 1).CellType = TextCell
                         .Cells(Pi - 1, PIout - 1).HorizontalAlignment = CellHorizontalAlignment.Center
                         .SetText(Pi - 1, PIout - 1, Trim(LayResponse.Values(Pi, PIout)))
 

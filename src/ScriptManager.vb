@@ -108,8 +108,7 @@ Public Module ScriptManager
                     For Pi = 1 To UBound(Lns)
                         StringElem = Trim(Lns(Pi))
                         Dim HereElement As Element = EntityList.GetElementByCodeOrDescription(StringElem)
-                        If IsNothing(HereElement) Then
-                        Else
+                        If Not IsNothing(HereElement) Then
                             US.ElementsList.Add(New UserSelectionElement(HereElement.Idx))
                         End If
                     Next
@@ -525,7 +524,7 @@ VisualText:
     ''' case-insensitive substring search over the whole line, quoted names and headings included. A
     ''' heading containing " Sort", for instance, also makes this the sort block.
     ''' </summary>
-    Private Function GetCoreLayoutBlock(ByVal DD As DataDictionary, ByRef Lay As CoreLayout, ByRef Blk As Block, ByVal Row As String, ByVal RowItems() As String, ByVal RowItemsU() As String, ByVal EntityDic As Dictionary(Of String, Integer))
+    Private Sub GetCoreLayoutBlock(ByVal DD As DataDictionary, ByRef Lay As CoreLayout, ByRef Blk As Block, ByVal Row As String, ByVal RowItems() As String, ByVal RowItemsU() As String, ByVal EntityDic As Dictionary(Of String, Integer))
         Dim Pi As Integer
         Dim Pk As Integer
         Dim Cmd As String = Row.ToUpper
@@ -593,7 +592,7 @@ VisualText:
 
         'VBEB da GESTIONE N.RECALC
         If TypeOf Blk Is AlgorithmBlock And InStr(Cmd, " RECALC") > 0 Then
-            DirectCast(Blk, AlgorithmBlock).TotalMode = TotalModeEnum.Recalc
+            Blk.TotalMode = TotalModeEnum.Recalc
         End If
 
         ' NOTOTAL applies to every kind of block. RECALC above is applied only to algorithm blocks.
@@ -689,7 +688,7 @@ VisualText:
                         Exit For
                 End Select
                 CounterOfRefer += 1
-            Next pi
+            Next Pi
         End If
 
         'VBEB da PARSING ROW
@@ -884,7 +883,7 @@ VisualText:
         End If
 
 
-    End Function
+    End Sub
 
 #End Region
 
@@ -1240,7 +1239,7 @@ VisualText:
 
                 TxRow += " Filter("
                 If CoreLay.IsFilterAEnabled And CoreLay.IsFilterBEnabled Then
-                    If CoreLay.FiltersAndOr = 1 Then
+                    If CoreLay.FiltersAndOr = AndOr.Or Then
                         TxRow += "or;"
                     Else
                         TxRow += "and;"
